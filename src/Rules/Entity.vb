@@ -263,7 +263,7 @@ Partial Public Module Entity
 
             ' The feature pass runs only when at least one feature value is filled in. Otherwise
             ' the SQL result is returned as it is.
-            Dim DR_Feature() As Feature_Entity_DefaultRow = filter.Feature.Select(filter.Feature.FeatureValueColumn.Caption & "<>''")
+            Dim DR_Feature() As DataRow = filter.Feature.Select(filter.Feature.FeatureValueColumn.Caption & "<>''")
             If DR_Feature.Length > 0 Then
                 ' Walks the rows backwards so the indices stay valid whether Delete removes a row
                 ' at once or only marks it. AcceptChanges below then drops the marked rows, so the

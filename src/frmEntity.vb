@@ -1,0 +1,3 @@
+Public Class frmEntity
+    Inherits Form
+End Class

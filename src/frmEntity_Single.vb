@@ -1,0 +1,6 @@
+Public Class frmEntity_Single
+    Inherits Form
+
+    Public Sub New(ByVal Id As Long)
+    End Sub
+End Class
