@@ -155,27 +155,21 @@ Public Module Trash
     End Enum
 
     Public Function GetActionTypeString(ByVal Action As ActionType) As String
-        Select Case Action
-            Case ActionType.Insert : Return "Inserimento"
-            Case ActionType.Modify : Return "Modifica"
-            Case ActionType.Trash : Return "Cestinato"
-            Case ActionType.UnTrash : Return "Ripristinato"
-        End Select
-        Return String.Empty
+        Return {String.Empty, "Inserimento", "Modifica", "Cestinato", "Ripristinato"}(Action)
     End Function
 
 End Module
 
 Public Module Feature_Entity_Default
     ' The host's feature definitions for one entity; FeatureValue starts empty.
-    Public Function GetList(ByVal EntityName As String, Optional ByVal CommandConnection As DataAccess.CommandConnection = Nothing) As Global.DataPLAN_SDK.Data.Common.Feature_Entity_DefaultDataTable
-        Return DataAccess.cmdSelect(New Global.DataPLAN_SDK.Data.Common.Feature_Entity_DefaultDataTable, "SELECT * FROM Feature_Entity_Default WHERE EntityName = ?", If(CommandConnection, New DataAccess.CommandConnection(DataAccess.StringConnection)), EntityName)
+    Public Function GetList(ByVal EntityName As String, Optional ByVal CommandConnection As DataAccess.CommandConnection = Nothing) As Data.Common.Feature_Entity_DefaultDataTable
+        Return DataAccess.cmdSelect(New Data.Common.Feature_Entity_DefaultDataTable, "SELECT * FROM Feature_Entity_Default WHERE EntityName = ?", If(CommandConnection, New DataAccess.CommandConnection(DataAccess.StringConnection)), EntityName)
     End Function
 End Module
 
 Public Module Common_DataPLAN_Bank
-    Public Function GetList(Optional ByVal CommandConnection As DataAccess.CommandConnection = Nothing) As Global.DataPLAN_SDK.Data.Common.Common_DataPLAN_BankDataTable
-        Return DataAccess.cmdSelect(New Global.DataPLAN_SDK.Data.Common.Common_DataPLAN_BankDataTable, "SELECT * FROM Common_DataPLAN_Bank", If(CommandConnection, New DataAccess.CommandConnection(DataAccess.StringConnection)))
+    Public Function GetList(Optional ByVal CommandConnection As DataAccess.CommandConnection = Nothing) As Data.Common.Common_DataPLAN_BankDataTable
+        Return DataAccess.cmdSelect(New Data.Common.Common_DataPLAN_BankDataTable, "SELECT * FROM Common_DataPLAN_Bank", If(CommandConnection, New DataAccess.CommandConnection(DataAccess.StringConnection)))
     End Function
 End Module
 End Namespace
@@ -205,7 +199,7 @@ Public Class Common
     Public Class Feature_Entity_DefaultDataTable
         Inherits DataTable
         Public ReadOnly Property IdFeatureColumn As DataColumn = Columns.Add("IdFeature", GetType(Long))
-        Public ReadOnly Property FeatureValueColumn As DataColumn = Columns.Add("FeatureValue", GetType(String))
+        Public ReadOnly Property FeatureValueColumn As DataColumn = Columns.Add("FeatureValue")
 
         Public Sub New()
             TableName = "Feature_Entity_Default"
@@ -218,10 +212,6 @@ Public Class Common
 
         Protected Overrides Function NewRowFromBuilder(ByVal builder As DataRowBuilder) As DataRow
             Return New Feature_Entity_DefaultRow(builder)
-        End Function
-
-        Protected Overrides Function GetRowType() As Type
-            Return GetType(Feature_Entity_DefaultRow)
         End Function
     End Class
 
@@ -253,7 +243,7 @@ Public Class Common
     Public Class Common_DataPLAN_BankDataTable
         Inherits DataTable
         Public ReadOnly Property IdColumn As DataColumn = Columns.Add("Id", GetType(Long))
-        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete", GetType(String))
+        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete")
 
         Public Sub New()
             TableName = "Common_DataPLAN_Bank"

@@ -46,16 +46,16 @@ Public Class Common
 
     Public Class AddressBook_CompleteDataTable
         Inherits DataTable
-        Public ReadOnly Property EntityNameColumn As DataColumn = Columns.Add("EntityName", GetType(String))
-        Public ReadOnly Property EntityDescriptionColumn As DataColumn = Columns.Add("EntityDescription", GetType(String))
-        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete", GetType(String))
-        Public ReadOnly Property AddressCompleteColumn As DataColumn = Columns.Add("AddressComplete", GetType(String))
-        Public ReadOnly Property EmailColumn As DataColumn = Columns.Add("Email", GetType(String))
-        Public ReadOnly Property WebColumn As DataColumn = Columns.Add("Web", GetType(String))
-        Public ReadOnly Property PhoneHomeColumn As DataColumn = Columns.Add("PhoneHome", GetType(String))
-        Public ReadOnly Property PhoneOfficeColumn As DataColumn = Columns.Add("PhoneOffice", GetType(String))
-        Public ReadOnly Property PhoneMobileColumn As DataColumn = Columns.Add("PhoneMobile", GetType(String))
-        Public ReadOnly Property PhoneFaxColumn As DataColumn = Columns.Add("PhoneFax", GetType(String))
+        Public ReadOnly Property EntityNameColumn As DataColumn = Columns.Add("EntityName")
+        Public ReadOnly Property EntityDescriptionColumn As DataColumn = Columns.Add("EntityDescription")
+        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete")
+        Public ReadOnly Property AddressCompleteColumn As DataColumn = Columns.Add("AddressComplete")
+        Public ReadOnly Property EmailColumn As DataColumn = Columns.Add("Email")
+        Public ReadOnly Property WebColumn As DataColumn = Columns.Add("Web")
+        Public ReadOnly Property PhoneHomeColumn As DataColumn = Columns.Add("PhoneHome")
+        Public ReadOnly Property PhoneOfficeColumn As DataColumn = Columns.Add("PhoneOffice")
+        Public ReadOnly Property PhoneMobileColumn As DataColumn = Columns.Add("PhoneMobile")
+        Public ReadOnly Property PhoneFaxColumn As DataColumn = Columns.Add("PhoneFax")
 
         Public Sub New()
             TableName = "AddressBook_Complete"
@@ -64,10 +64,6 @@ Public Class Common
 
         Protected Overrides Function NewRowFromBuilder(ByVal builder As DataRowBuilder) As DataRow
             Return New AddressBook_CompleteRow(builder)
-        End Function
-
-        Protected Overrides Function GetRowType() As Type
-            Return GetType(AddressBook_CompleteRow)
         End Function
     End Class
 

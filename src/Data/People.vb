@@ -5,18 +5,18 @@ Public Class People
     Public Class EntityDataTable
         Inherits DataTable
         Public ReadOnly Property IdColumn As DataColumn = Columns.Add("Id", GetType(Long))
-        Public ReadOnly Property NameColumn As DataColumn = Columns.Add("Name", GetType(String))
-        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete", GetType(String))
-        Public ReadOnly Property AddressCompleteColumn As DataColumn = Columns.Add("AddressComplete", GetType(String))
+        Public ReadOnly Property NameColumn As DataColumn = Columns.Add("Name")
+        Public ReadOnly Property NameCompleteColumn As DataColumn = Columns.Add("NameComplete")
+        Public ReadOnly Property AddressCompleteColumn As DataColumn = Columns.Add("AddressComplete")
         Public ReadOnly Property DateBirthColumn As DataColumn = Columns.Add("DateBirth", GetType(Date))
-        Public ReadOnly Property FiscalCodeColumn As DataColumn = Columns.Add("FiscalCode", GetType(String))
-        Public ReadOnly Property PIVAColumn As DataColumn = Columns.Add("PIVA", GetType(String))
-        Public ReadOnly Property PhoneHomeColumn As DataColumn = Columns.Add("PhoneHome", GetType(String))
-        Public ReadOnly Property PhoneOfficeColumn As DataColumn = Columns.Add("PhoneOffice", GetType(String))
-        Public ReadOnly Property PhoneMobileColumn As DataColumn = Columns.Add("PhoneMobile", GetType(String))
-        Public ReadOnly Property PhoneFaxColumn As DataColumn = Columns.Add("PhoneFax", GetType(String))
-        Public ReadOnly Property EmailColumn As DataColumn = Columns.Add("Email", GetType(String))
-        Public ReadOnly Property WebColumn As DataColumn = Columns.Add("Web", GetType(String))
+        Public ReadOnly Property FiscalCodeColumn As DataColumn = Columns.Add("FiscalCode")
+        Public ReadOnly Property PIVAColumn As DataColumn = Columns.Add("PIVA")
+        Public ReadOnly Property PhoneHomeColumn As DataColumn = Columns.Add("PhoneHome")
+        Public ReadOnly Property PhoneOfficeColumn As DataColumn = Columns.Add("PhoneOffice")
+        Public ReadOnly Property PhoneMobileColumn As DataColumn = Columns.Add("PhoneMobile")
+        Public ReadOnly Property PhoneFaxColumn As DataColumn = Columns.Add("PhoneFax")
+        Public ReadOnly Property EmailColumn As DataColumn = Columns.Add("Email")
+        Public ReadOnly Property WebColumn As DataColumn = Columns.Add("Web")
         Public ReadOnly Property IdBankColumn As DataColumn = Columns.Add("IdBank", GetType(Long))
         Public ReadOnly Property IsTrashedColumn As DataColumn = Columns.Add("IsTrashed", GetType(Boolean))
 
@@ -32,10 +32,6 @@ Public Class People
 
         Protected Overrides Function NewRowFromBuilder(ByVal builder As DataRowBuilder) As DataRow
             Return New EntityRow(builder)
-        End Function
-
-        Protected Overrides Function GetRowType() As Type
-            Return GetType(EntityRow)
         End Function
     End Class
 
@@ -72,10 +68,6 @@ Public Class People
 
         Protected Overrides Function NewRowFromBuilder(ByVal builder As DataRowBuilder) As DataRow
             Return New Entity_HistoryRow(builder)
-        End Function
-
-        Protected Overrides Function GetRowType() As Type
-            Return GetType(Entity_HistoryRow)
         End Function
     End Class
 
@@ -115,7 +107,7 @@ Public Class People
         Inherits DataTable
         Public ReadOnly Property IdColumn As DataColumn = Columns.Add("Id", GetType(Long))
         Public ReadOnly Property IdFeatureColumn As DataColumn = Columns.Add("IdFeature", GetType(Long))
-        Public ReadOnly Property FeatureValueColumn As DataColumn = Columns.Add("FeatureValue", GetType(String))
+        Public ReadOnly Property FeatureValueColumn As DataColumn = Columns.Add("FeatureValue")
 
         Public Sub New()
             TableName = "Feature_Entity"
