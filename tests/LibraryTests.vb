@@ -85,7 +85,7 @@ Public Class LibraryTests
     <Fact>
     Public Sub AddNewStoresFeaturesAndGetListFindsByFieldAndFeature()
         Dim Id As Long = Entity.AddNew(Client("Mario Rossi", "RSSMRA"), Features("rosso", "Si"))
-        Entity.AddNew(Client("Luigi Verdi", "VRDLGU"), Features("verde", "Si"))
+        Dim IdLuigi As Long = Entity.AddNew(Client("Luigi Verdi", "VRDLGU"), Features("verde d'acqua", "Si"))
         Assert.Equal("1=rosso,2=Si", StoredFeatures(Id))
 
         Dim Filter As New Entity.SearchFilter With {.FiscalCode = "RSSMRA"}
@@ -93,6 +93,8 @@ Public Class LibraryTests
         Filter = New Entity.SearchFilter
         Filter.Feature.Rows(0)(Filter.Feature.FeatureValueColumn) = "rosso"
         Assert.Equal(Id, Assert.Single(Entity.GetList(Filter).Rows)("Id"))
+        Filter.Feature.Rows(0)(Filter.Feature.FeatureValueColumn) = "verde d'acqua"
+        Assert.Equal(IdLuigi, Assert.Single(Entity.GetList(Filter).Rows)("Id"))
     End Sub
 
     <Fact>

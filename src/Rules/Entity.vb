@@ -37,8 +37,8 @@ Partial Public Module Entity
             ' connection passed in stays in the caller's transaction, and the caller must commit
             ' it.
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             AddNew = cmdInsert(DT, CommandConnection, True)
             ' The new id is written back before AddHistory, so the history row refers to the
@@ -66,8 +66,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
 
             Dim Id As Long = DT_M.Rows(0).Item(DT_M.IdColumn)
@@ -101,8 +101,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
 
             Dim DT As New EntityDataTable
@@ -129,8 +129,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
 
             Dim DT As New EntityDataTable
@@ -156,8 +156,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
 
             Dim DT As New EntityDataTable
@@ -235,8 +235,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             Dim DT As New EntityDataTable
             Dim Cond As String = String.Empty
@@ -278,10 +278,10 @@ Partial Public Module Entity
                             Case DataPLAN_SDK.Data.Common.Feature_Entity_Default.TypeFeature._YESNO
                                 ' Yes/no features are checked even when their value is empty.
                                 ' Other types are skipped when empty.
-                                Cond = Ft.FeatureValueColumn.Caption & " Like '*" & RF.FeatureValue & "*'"
+                                Cond = Ft.FeatureValueColumn.Caption & " Like '*" & RF.FeatureValue.Replace("'", "''") & "*'"
                             Case Else
                                 If RF.FeatureValue <> String.Empty Then
-                                    Cond = Ft.FeatureValueColumn.Caption & "='" & RF.FeatureValue & "'"
+                                    Cond = Ft.FeatureValueColumn.Caption & "='" & RF.FeatureValue.Replace("'", "''") & "'"
                                 Else
                                     Cond = String.Empty
                                 End If
@@ -315,8 +315,8 @@ Partial Public Module Entity
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             Dim DT As New EntityDataTable
             Dim Sql As String = "SELECT * FROM " & DT.TableName
@@ -337,8 +337,8 @@ Partial Public Module Entity
         Dim DT As EntityDataTable
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             DT = New EntityDataTable
             ' Returns the table even when no row matches. Callers that index Rows(0) must make

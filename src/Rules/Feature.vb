@@ -16,8 +16,8 @@ Public Module Feature
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             Dim DT As New Feature_EntityDataTable
             GetList = cmdSelect(DT, "SELECT * FROM " & DT.TableName & " WHERE " & DT.IdColumn.Caption & " = ?", CommandConnection, IdEntity)
@@ -36,8 +36,8 @@ Public Module Feature
         Dim ToCommit As Boolean = False
         Try
             If IsNothing(CommandConnection) Then
-                ToCommit = True
                 CommandConnection = New CommandConnection(Setting.Archive.StringConnection)
+                ToCommit = True
             End If
             Dim Def As DataPLAN_SDK.Data.Common.Feature_Entity_DefaultDataTable = DataPLAN_SDK.Rules.Common.Feature_Entity_Default.GetList(Setting.Common.EntityName, CommandConnection)
             Dim DT As New Feature_EntityDataTable
